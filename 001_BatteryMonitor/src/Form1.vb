@@ -5,6 +5,7 @@ Imports System.Runtime.InteropServices
 ''' This is declared as a class so the native call can fill it through a reference. The field order
 ''' and widths must stay as they are, because values land by position.
 ''' </summary>
+<StructLayout(LayoutKind.Sequential)> _
 Public Class SYSTEM_POWER_STATUS_EX
     Public ACLineStatus As Byte
     Public BatteryFlag As Byte

@@ -1,0 +1,20 @@
+Namespace DataGridCustomColumns
+
+    ''' <summary>
+    ''' A text column that paints every other row in AlternatingBackColor. Owner is the grid that
+    ''' the column belongs to.
+    ''' </summary>
+    Public Class DataGridCustomTextBoxColumn
+        Inherits DataGridTextBoxColumn
+
+        Public Owner As DataGrid
+        Public AlternatingBackColor As Color
+
+        Protected Overloads Overrides Sub Paint(ByVal g As Graphics, ByVal bounds As Rectangle, ByVal source As CurrencyManager, ByVal rowNum As Integer, ByVal backBrush As Brush, ByVal foreBrush As Brush, ByVal alignToRight As Boolean)
+            If rowNum Mod 2 = 1 Then backBrush = New SolidBrush(AlternatingBackColor)
+            MyBase.Paint(g, bounds, source, rowNum, backBrush, foreBrush, alignToRight)
+        End Sub
+
+    End Class
+
+End Namespace
