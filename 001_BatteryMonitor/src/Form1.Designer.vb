@@ -43,16 +43,16 @@ Partial Class Form1
         Me.TextBox1.Name = "TextBox1"
         Me.TextBox1.Size = New System.Drawing.Size(64, 26)
         Me.TextBox1.TabIndex = 21
+        Me.TextBox1.TabStop = False
         Me.TextBox1.Text = "100 %"
         '
         'TextBox2
         '
-        Me.TextBox2.Location = New System.Drawing.Point(205, 397)
+        Me.TextBox2.Location = New System.Drawing.Point(-100, 397)
         Me.TextBox2.Name = "TextBox2"
         Me.TextBox2.Size = New System.Drawing.Size(37, 23)
         Me.TextBox2.TabIndex = 43
         Me.TextBox2.Text = "TextBox2"
-        Me.TextBox2.Visible = False
         '
         'PictureBox22
         '
@@ -71,6 +71,7 @@ Partial Class Form1
         Me.Controls.Add(Me.TextBox1)
         Me.Controls.Add(Me.PictureBox1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Name = "Form1"
         Me.Text = "Battery Monitor"
         Me.ResumeLayout(False)

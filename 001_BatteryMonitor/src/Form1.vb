@@ -227,6 +227,7 @@ Public Class Form1
         RegKey.SetValue("angle", 90)
         RegKey.Close()
 
+        Me.Visible = True
         ' The title must match the form's Text, "Battery Monitor".
         Dim TimeWindow As IntPtr = FindWindow(IntPtr.Zero, "Battery Monitor")
         ' -1 keeps the window topmost. 272x480 is the form's full client size.
