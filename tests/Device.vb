@@ -11,6 +11,8 @@ Imports Microsoft.Win32
 Friend Module Device
     Public ReadOnly Seed As String = FindSeed()
     Public Home As String
+    ' Mono takes the registry's folder once, so one folder serves the whole run.
+    Private ReadOnly RegistryFolder As String = Path.Combine(Path.GetTempPath(), "device-registry-" & Guid.NewGuid().ToString("N"))
 
     Private Function FindSeed() As String
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
@@ -25,8 +27,10 @@ Friend Module Device
     ''' </summary>
     Public Sub Reset()
         Home = Path.Combine(Path.GetTempPath(), "device-" & Guid.NewGuid().ToString("N"))
-        Copy(Path.Combine(Seed, "registry"), Path.Combine(Home, "registry"))
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Home, "registry"))
+        Directory.CreateDirectory(Home)
+        If Directory.Exists(RegistryFolder) Then Directory.Delete(RegistryFolder, True)
+        Copy(Path.Combine(Seed, "registry"), RegistryFolder)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", RegistryFolder)
         Environment.SetEnvironmentVariable("DEVICE_POWER_SUPPLY", Path.Combine(Home, "power"))
         Environment.SetEnvironmentVariable("DEVICE_RADIO", Path.Combine(Home, "radio"))
         Environment.SetEnvironmentVariable("DEVICE_SHARES", Path.Combine(Home, "shares"))
