@@ -48,7 +48,8 @@ Public Class BatteryMonitorTests
     <Fact>
     Public Sub B2_ShowsTheChargeOnACAndHidesOnBattery()
         Device.SetPower(True, 87)
-        Using answers As New Prompts(), monitor As New Form1
+        Using answers As New Prompts(), running As New Running(New Form1)
+            Dim monitor As Form1 = running.Form
             monitor.Show()
             For i As Integer = 1 To 20
                 Application.DoEvents()
@@ -81,7 +82,8 @@ Public Class BatteryMonitorTests
 
     <Fact>
     Public Sub B3_TapOnThePercentAsksToExit()
-        Using answers As New Prompts(DialogResult.No, DialogResult.Yes), monitor As New Form1
+        Using answers As New Prompts(DialogResult.No, DialogResult.Yes), running As New Running(New Form1)
+            Dim monitor As Form1 = running.Form
             monitor.Show()
             Application.DoEvents()
             Dim box As TextBox = Device.Field(monitor, "TextBox1")

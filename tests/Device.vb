@@ -139,3 +139,24 @@ Friend Class Prompts
         poll.Dispose()
     End Sub
 End Class
+
+''' <summary>
+''' A form of the program's under test; at the end its timers stop before it is disposed, so that
+''' no tick runs on into the next test.
+''' </summary>
+Friend Class Running
+    Implements IDisposable
+
+    Public ReadOnly Form As Form
+
+    Public Sub New(ByVal form As Form)
+        Me.Form = form
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each member As Reflection.FieldInfo In Form.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If member.FieldType Is GetType(Timer) Then CType(member.GetValue(Form), Timer).Stop()
+        Next
+        Form.Dispose()
+    End Sub
+End Class

@@ -65,6 +65,8 @@ Partial Class Form1
         'DataGrid1
         '
         Me.DataGrid1.BackgroundColor = System.Drawing.Color.White
+        Me.DataGrid1.AllowSorting = False
+        Me.DataGrid1.CaptionVisible = False
         Me.DataGrid1.Font = New System.Drawing.Font("Tahoma", 9.0!, System.Drawing.FontStyle.Regular)
         Me.DataGrid1.Location = New System.Drawing.Point(0, 0)
         Me.DataGrid1.Name = "DataGrid1"
@@ -98,6 +100,8 @@ Partial Class Form1
         'DataGrid2
         '
         Me.DataGrid2.BackgroundColor = System.Drawing.Color.White
+        Me.DataGrid2.AllowSorting = False
+        Me.DataGrid2.CaptionVisible = False
         Me.DataGrid2.Font = New System.Drawing.Font("Tahoma", 9.0!, System.Drawing.FontStyle.Regular)
         Me.DataGrid2.Location = New System.Drawing.Point(14, 0)
         Me.DataGrid2.Name = "DataGrid2"

@@ -401,6 +401,7 @@ l1:
         dt1.Columns.Add("Channel", GetType(Integer))
 
         dataSource.Tables.Add(dt1)
+        dt1.DefaultView.AllowNew = False
 
         Me.dataSource1 = New DataSet
         Dim dt4 As New DataTable("Networked")
@@ -408,6 +409,7 @@ l1:
         dt4.Columns.Add("Computer", GetType(String))
 
         dataSource1.Tables.Add(dt4)
+        dt4.DefaultView.AllowNew = False
 
     End Sub
 
