@@ -1232,14 +1232,14 @@ cp4:
                             DeviceNamewDevice = TermName
                             IpAddress = line.Substring(p + 1)
                             OS = ""
-                            If CheckForCE(DeviceNamewDevice.Replace("Term ", "term")) = 0 Then
+                            If CheckForCE(DeviceNamewDevice.Replace("Term", "term")) = 0 Then
                                 OS = "XP"
                             End If
-                            If CheckForCE(DeviceNamewDevice.Replace("Term ", "term")) = 1 Then
+                            If CheckForCE(DeviceNamewDevice.Replace("Term", "term")) = 1 Then
                                 OS = "CE"
                             End If
 
-                            If CheckForTN(DeviceNamewDevice.Replace("Term ", "term")) Then
+                            If CheckForTN(DeviceNamewDevice.Replace("Term", "term")) Then
                                 If tn <> "" Then
                                     DeviceNamewDevice = tn
                                 Else
@@ -1566,7 +1566,7 @@ cp4:
         Dim IPHE As IPHostEntry
 
         Try
-            IPHE = Dns.GetHostByName(IPAddress)
+            IPHE = Dns.GetHostEntry(IPAddress)
             Return IPHE.HostName
         Catch ex As Exception
         End Try
@@ -1623,7 +1623,7 @@ cp4:
             DirList = Directory.GetDirectories(SourceDir)
 
             For i = 0 To DirList.GetUpperBound(0)
-                endOfPrevDir = DirList(i).LastIndexOf("\")
+                endOfPrevDir = DirList(i).LastIndexOfAny("\/".ToCharArray())
                 dirName = DirList(i).Substring(endOfPrevDir + 1, DirList(i).Length - (endOfPrevDir + 1))
                 Directory.CreateDirectory(DestDir & dirName)
                 RecursiveCountFiles(DirList(i), DestDir & dirName, fRecursive, overWrite)
@@ -1633,7 +1633,7 @@ cp4:
 
         For i = 0 To FileList.GetUpperBound(0)
 
-            endOfPrevFile = FileList(i).LastIndexOf("\")
+            endOfPrevFile = FileList(i).LastIndexOfAny("\/".ToCharArray())
             fileName = FileList(i).Substring(endOfPrevFile + 1, FileList(i).Length - (endOfPrevFile + 1))
             If LCase(fileName) <> "thumbs.db" Then
                 If LCase(fileName) <> "cred.reg" Then

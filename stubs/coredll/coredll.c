@@ -172,8 +172,10 @@ int32_t RegFlushKey(int32_t hKey)
     return ERROR_SUCCESS;
 }
 
-/* values.xml as Mono writes it: <value name="x"\ntype="int">5</value> */
-typedef struct { char *name, *type, *text; } value_t;
+/* values.xml as Mono writes it: <value name="x"\ntype="int">5</value>. A REG_SZ that was set
+ * without its terminating NUL also carries unterminated="1", so that a query answers it as it was
+ * set, as the device does. */
+typedef struct { char *name, *type, *text; int unterminated; } value_t;
 typedef struct { value_t *v; int n; } values_t;
 
 static void unescape(char *s)
@@ -225,6 +227,9 @@ static void load_values(const char *dir, values_t *vals)
         v->name = attribute(p, gt, "name");
         v->type = attribute(p, gt, "type");
         v->text = strndup(gt + 1, (size_t)(close - gt - 1));
+        char *flag = attribute(p, gt, "unterminated");
+        v->unterminated = flag != NULL;
+        free(flag);
         if (!v->name) v->name = strdup("");
         if (!v->type) v->type = strdup("string");
         if (strcmp(v->type, "string-array") != 0) unescape(v->text);
@@ -262,7 +267,7 @@ static int save_values(const char *dir, values_t *vals)
     fputs("<values>\n", f);
     for (int i = 0; i < vals->n; i++) {
         fputs("<value name=\"", f); put_escaped(f, vals->v[i].name);
-        fprintf(f, "\"\ntype=\"%s\">", vals->v[i].type);
+        fprintf(f, "\"\ntype=\"%s\"%s>", vals->v[i].type, vals->v[i].unterminated ? " unterminated=\"1\"" : "");
         if (strcmp(vals->v[i].type, "string-array") == 0) fputs(vals->v[i].text, f);
         else put_escaped(f, vals->v[i].text);
         fputs("</value>\n", f);
@@ -378,6 +383,7 @@ int32_t RegQueryValueExW(int32_t hKey, const char *name, int32_t reserved, int32
         size = utf8_to_utf16(v->text, NULL);
         bytes = malloc((size_t)size);
         utf8_to_utf16(v->text, bytes);
+        if (v->unterminated) size -= 2;
     }
     free_values(&vals);
     int32_t rc = ERROR_SUCCESS;
@@ -399,6 +405,7 @@ int32_t RegSetValueExW(int32_t hKey, const char *name, int32_t reserved, int32_t
     if (!dir) return ERROR_INVALID_HANDLE;
     char *text;
     const char *kind;
+    int unterminated = 0;
     if (type == 4) {
         int32_t n = 0;
         if (data && cb >= 4) memcpy(&n, data, 4);
@@ -408,6 +415,7 @@ int32_t RegSetValueExW(int32_t hKey, const char *name, int32_t reserved, int32_t
         text = base64_encode(data, data ? cb : 0); kind = "bytearray";
     } else {
         text = utf16_to_utf8(data, data ? cb : 0); kind = type == 2 ? "expand" : "string";
+        unterminated = cb < 2 || data[cb - 1] != 0 || data[cb - 2] != 0;
     }
     values_t vals;
     load_values(dir, &vals);
@@ -421,6 +429,7 @@ int32_t RegSetValueExW(int32_t hKey, const char *name, int32_t reserved, int32_t
     }
     v->type = strdup(kind);
     v->text = text;
+    v->unterminated = unterminated;
     int ok = save_values(dir, &vals);
     free_values(&vals);
     return ok ? ERROR_SUCCESS : ERROR_FILE_NOT_FOUND;
