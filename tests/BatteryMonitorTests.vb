@@ -11,9 +11,6 @@ Public Class BatteryMonitorTests
         Device.Reset()
     End Sub
 
-    Private Function Rotation() As String
-        Return Device.ReadValue(Registry.LocalMachine, "system\gdi\rotation", "angle") & "/" & Device.ReadValue(Registry.LocalMachine, "system\gdi\rotation", "autorotate")
-    End Function
 
     Private Sub Tick(ByVal monitor As Form1)
         Device.Run(monitor, "Timer1_Tick", Nothing, Nothing)
@@ -42,7 +39,7 @@ Public Class BatteryMonitorTests
             Form1.main()
             Assert.Equal(New String() {"This is not a J2 Product !!!"}, answers.Seen.ToArray())
         End Using
-        Assert.Equal("0/1", Rotation())
+        Assert.Equal("0/1", Device.Rotation())
     End Sub
 
     <Fact>
@@ -56,7 +53,7 @@ Public Class BatteryMonitorTests
                 Threading.Thread.Sleep(10)
             Next
             Assert.Equal(" 87 %", Percent(monitor))
-            Assert.Equal("90/15", Rotation())
+            Assert.Equal("90/15", Device.Rotation())
             Assert.Equal(5, Device.ReadValue(Registry.CurrentUser, "controlpanel\backlight", "acbacklightlevel"))
             Assert.Equal(New Rectangle(0, 0, 272, 480), Placement())
             Assert.True(monitor.Visible)
@@ -65,17 +62,17 @@ Public Class BatteryMonitorTests
             Tick(monitor)
             Device.SetPower(False, 87)
             Tick(monitor)
-            Assert.Equal("0/1", Rotation())
+            Assert.Equal("0/1", Device.Rotation())
             Assert.False(monitor.Visible)
 
             Device.SetPower(True, 100)
             Tick(monitor)
             Assert.Equal("100 %", Percent(monitor))
-            Assert.Equal("90/15", Rotation())
+            Assert.Equal("90/15", Device.Rotation())
             Assert.True(monitor.Visible)
             Device.SetPower(False, 100)
             Tick(monitor)
-            Assert.Equal("0/1", Rotation())
+            Assert.Equal("0/1", Device.Rotation())
             Assert.Empty(answers.Seen)
         End Using
     End Sub
@@ -96,7 +93,7 @@ Public Class BatteryMonitorTests
             box.Focus()
             Application.DoEvents()
             Assert.Equal(2, answers.Seen.Count)
-            Assert.Equal("0/1", Rotation())
+            Assert.Equal("0/1", Device.Rotation())
             Assert.Equal(3, Device.ReadValue(Registry.CurrentUser, "controlpanel\backlight", "acbacklightlevel"))
             Assert.True(monitor.IsDisposed)
         End Using

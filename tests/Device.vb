@@ -80,6 +80,10 @@ Friend Module Device
         k.Close()
     End Function
 
+    Public Function Rotation() As String
+        Return ReadValue(Registry.LocalMachine, "system\gdi\rotation", "angle") & "/" & ReadValue(Registry.LocalMachine, "system\gdi\rotation", "autorotate")
+    End Function
+
     Public Sub WriteValue(ByVal root As RegistryKey, ByVal key As String, ByVal name As String, ByVal value As Object)
         Dim k As RegistryKey = root.CreateSubKey(key)
         k.SetValue(name, value)

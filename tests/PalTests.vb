@@ -43,9 +43,6 @@ Public Class PalTests
         Return CStr(Device.ReadValue(Registry.LocalMachine, Tcpip, name))
     End Function
 
-    Private Function Rotation() As String
-        Return Device.ReadValue(Registry.LocalMachine, "system\gdi\rotation", "angle") & "/" & Device.ReadValue(Registry.LocalMachine, "system\gdi\rotation", "autorotate")
-    End Function
 
     ''' <summary>
     ''' A form created directly, as the rules' tests use it, on this device's adapter.
@@ -106,9 +103,9 @@ Public Class PalTests
     Public Sub P1_StartsOnTheWirelessAdapterAndPutsTheDeviceBackOnClose()
         Dim during As String = ""
         OpenNETCF.Net.Network.MapDrive(IntPtr.Zero, "\\localhost\sc", "host2", "", "")
-        RunMain(Sub(loader) during = Rotation() & " " & CStr(Device.ReadValue(Registry.LocalMachine, "software\norvora\wifi", "PowerOverride")) & " " & loader.Text)
+        RunMain(Sub(loader) during = Device.Rotation() & " " & CStr(Device.ReadValue(Registry.LocalMachine, "software\norvora\wifi", "PowerOverride")) & " " & loader.Text)
         Assert.Equal("90/0 1 PAL - PosiTerm App Loader  v0.4", during)
-        Assert.Equal("0/1", Rotation())
+        Assert.Equal("0/1", Device.Rotation())
         Assert.Equal(0, Device.ReadValue(Registry.LocalMachine, "software\norvora\wifi", "PowerOverride"))
         Assert.False(Directory.Exists("/network/host2"))
 

@@ -30,9 +30,6 @@ Public Class SurveyTests
         Return lines.ToArray()
     End Function
 
-    Private Function Rotation() As String
-        Return Device.ReadValue(Registry.LocalMachine, "system\gdi\rotation", "angle") & "/" & Device.ReadValue(Registry.LocalMachine, "system\gdi\rotation", "autorotate")
-    End Function
 
     <Fact>
     Public Sub S1_StartsOnlyWhenTheNetworkIsConfigured()
@@ -41,7 +38,7 @@ Public Class SurveyTests
             Device.Run(program.GetType("SmartDeviceProject1.Form1"), "main")
             Assert.Equal(New String() {"Wireless network not configured" & vbCrLf & "Program will exit"}, answers.Seen.ToArray())
         End Using
-        Assert.Equal("0/1", Rotation())
+        Assert.Equal("0/1", Device.Rotation())
         Device.WriteValue(Registry.LocalMachine, "software\NORVORA", "launch", 1)
         Dim seen As New List(Of String)
         Using closer As New Timer
@@ -56,7 +53,7 @@ Public Class SurveyTests
                     seen.Add("tick")
                     For Each open As Form In forms
                         If open.Text = "Handheld Survey  v0.3" AndAlso open.Visible AndAlso (splash Is Nothing OrElse Not splash.Visible OrElse seen.Count > 300) Then
-                            seen.Add(Rotation())
+                            seen.Add(Device.Rotation())
                             open.Close()
                         End If
                     Next
@@ -66,7 +63,7 @@ Public Class SurveyTests
         End Using
         Assert.Contains("Initializing . . .", seen)
         Assert.Equal("0/134217733", seen.Last())
-        Assert.Equal("0/1", Rotation())
+        Assert.Equal("0/1", Device.Rotation())
     End Sub
 
     <Fact>

@@ -220,13 +220,14 @@ static void load_values(const char *dir, values_t *vals)
     fclose(f);
     for (char *p = strstr(xml, "<value "); p; p = strstr(p, "<value ")) {
         char *gt = strchr(p, '>');
-        char *close = gt ? strstr(gt, "</value>") : NULL;
+        int empty = gt && gt[-1] == '/';   /* Mono writes an empty string as <value ... /> */
+        char *close = !gt ? NULL : empty ? gt + 1 : strstr(gt, "</value>");
         if (!close) break;
         vals->v = realloc(vals->v, sizeof(value_t) * (size_t)(vals->n + 1));
         value_t *v = &vals->v[vals->n++];
         v->name = attribute(p, gt, "name");
         v->type = attribute(p, gt, "type");
-        v->text = strndup(gt + 1, (size_t)(close - gt - 1));
+        v->text = empty ? strdup("") : strndup(gt + 1, (size_t)(close - gt - 1));
         char *flag = attribute(p, gt, "unterminated");
         v->unterminated = flag != NULL;
         free(flag);
