@@ -11,6 +11,8 @@ Imports Microsoft.Win32
 Friend Module Device
     Public ReadOnly Seed As String = FindSeed()
     Public Home As String
+    ' What the program's event handlers threw, which WinForms would otherwise only print.
+    Public ReadOnly Crashes As New List(Of Exception)
     ' Mono takes the registry's folder once, so one folder serves the whole run.
     Private ReadOnly RegistryFolder As String = Path.Combine(Path.GetTempPath(), "device-registry-" & Guid.NewGuid().ToString("N"))
 
@@ -26,6 +28,10 @@ Friend Module Device
     ''' A new device: the seed registry, AC power at 100 %, the seed radio file, no shares.
     ''' </summary>
     Public Sub Reset()
+        Static hooked As Boolean
+        If Not hooked Then AddHandler Application.ThreadException, Sub(sender, e) Crashes.Add(e.Exception)
+        hooked = True
+        Crashes.Clear()
         Home = Path.Combine(Path.GetTempPath(), "device-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Home)
         If Directory.Exists(RegistryFolder) Then Directory.Delete(RegistryFolder, True)
@@ -162,5 +168,6 @@ Friend Class Running
             If member.FieldType Is GetType(Timer) Then CType(member.GetValue(Form), Timer).Stop()
         Next
         Form.Dispose()
+        If Device.Crashes.Count > 0 Then Throw New Exception("The program threw", Device.Crashes(0))
     End Sub
 End Class

@@ -77,6 +77,7 @@ Public Class PalTests
             SmartDeviceProject1.My.MyProject.Forms.Form1 = Nothing
             Device.Run(program.GetType("SmartDeviceProject1.Form1"), "Main")
         End Using
+        If Device.Crashes.Count > 0 Then Throw New Exception("The program threw", Device.Crashes(0))
     End Sub
 
     Private Shared Sub Keys(ByVal loader As Form, ByVal ParamArray keys() As String)
