@@ -26,6 +26,10 @@ Public Class BWUpdateTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' Stopped while it sleeps between cycles, so that no registry key is left open.
+        Do While updater.IsAlive AndAlso (updater.ThreadState And ThreadState.WaitSleepJoin) = 0
+            Thread.Sleep(5)
+        Loop
         updater.Abort()
         updater.Join()
     End Sub
