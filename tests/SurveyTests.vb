@@ -41,6 +41,7 @@ Public Class SurveyTests
         Assert.Equal("0/1", Device.Rotation())
         Device.WriteValue(Registry.LocalMachine, "software\NORVORA", "launch", 1)
         Dim seen As New List(Of String)
+        Dim ticks As Integer = 0
         Using closer As New Timer
             closer.Interval = 50
             AddHandler closer.Tick,
@@ -50,9 +51,9 @@ Public Class SurveyTests
                     If splash IsNot Nothing Then seen.Add(CType(Device.Field(splash, "Label1"), Label).Text)
                     ' Once the first scan is done the splash is gone: close the survey as the user would
                     ' (after five seconds in any case).
-                    seen.Add("tick")
+                    ticks += 1
                     For Each open As Form In forms
-                        If open.Text = "Handheld Survey  v0.3" AndAlso open.Visible AndAlso (splash Is Nothing OrElse Not splash.Visible OrElse seen.Count > 300) Then
+                        If open.Text = "Handheld Survey  v0.3" AndAlso open.Visible AndAlso (splash Is Nothing OrElse Not splash.Visible OrElse ticks > 100) Then
                             seen.Add(Device.Rotation())
                             open.Close()
                         End If
