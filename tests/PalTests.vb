@@ -57,7 +57,8 @@ Public Class PalTests
 
     ''' <summary>
     ''' Runs Form1.Main as the user starts it; each step acts on the loader's window in turn, one
-    ''' at a time, while the program runs. Returns once the program has closed.
+    ''' at a time, while the program runs, and then the loader is closed; without steps the program
+    ''' is left to end by itself. Returns once the program has ended.
     ''' </summary>
     Private Sub RunMain(ByVal ParamArray steps() As Action(Of Form))
         Dim pending As New Queue(Of Action(Of Form))(steps)
@@ -69,7 +70,7 @@ Public Class PalTests
                     Dim loader As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Assembly Is program AndAlso f.GetType().Name = "Form1")
                     If busy OrElse loader Is Nothing OrElse Not loader.Visible Then Return
                     busy = True
-                    If pending.Count > 0 Then pending.Dequeue()(loader) Else loader.Close()
+                    If pending.Count > 0 Then pending.Dequeue()(loader) Else If steps.Length > 0 Then loader.Close()
                     busy = False
                 End Sub
             driver.Start()
@@ -175,10 +176,9 @@ Public Class PalTests
         Dim key As Integer = SmartDeviceProject1.Module1.Registry.OpenKey(SmartDeviceProject1.Module1.Registry.RootKey.HKEY_LOCAL_MACHINE, Tcpip)
         SmartDeviceProject1.Module1.Registry.SetValueString(key, "HostIPAddr", "127.0.0.1")
         SmartDeviceProject1.Module1.Registry.CloseKey(key)
-        Using answers As New Prompts(), running As New Running(NewLoader())
-            running.Form.Show()
+        Using answers As New Prompts()
+            RunMain()
             Assert.Equal(New String() {"IP Address not found in spcwin.ini, Program will exit"}, answers.Seen.ToArray())
-            Assert.True(running.Form.IsDisposed)
         End Using
         Assert.False(File.Exists(started))
     End Sub

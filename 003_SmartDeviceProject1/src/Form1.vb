@@ -126,7 +126,7 @@ Public Class Form1
                 My.Forms.Form1.RegKey.Close()
 
                 Try
-                    Application.Run(My.Forms.Form1)
+                    My.Forms.Form1.ShowDialog()
                 Catch
                     My.Forms.Form1.RegKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("System\GDI\Rotation", True)
                     My.Forms.Form1.RegKey.SetValue("angle", My.Forms.Form1.sAngle)
