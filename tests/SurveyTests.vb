@@ -75,6 +75,11 @@ Public Class SurveyTests
                 "POS|WPA2|Excellent" & Space(7) & "-45db|6",
                 "POS|WEP|Low" & Space(13) & "-72db|11",
                 "Guest|Disabled|Very Low" & Space(6) & "-85db|1"}, Rows(survey, "survey"))
+            ' Every row shows on the grid, none under a scroll bar, and the changed cell is drawn anew.
+            Dim grid As DataGrid = Device.Field(survey, "DataGrid1")
+            Assert.DoesNotContain(grid.Controls.Cast(Of Control)(), Function(bar) TypeOf bar Is HScrollBar AndAlso bar.Visible)
+            Dim redrawn As Integer = 0
+            AddHandler grid.Invalidated, Sub() redrawn += 1
             Device.SetRadio("adapter GSPI86861", "ap 6 -45 WPA2psk Wpa2Psk POS", "ap 11 -62 WPApsk Enabled POS", "ap 1 -85 Open Disabled Guest")
             Device.Run(survey, "Timer1_Tick", Nothing, Nothing)
             Device.Run(survey, "Timer1_Tick", Nothing, Nothing)
@@ -83,6 +88,7 @@ Public Class SurveyTests
                 "POS|WEP|Good" & Space(12) & "-62db|11",
                 "Guest|Disabled|Very Low" & Space(6) & "-85db|1"}, Rows(survey, "survey"))
             Assert.True(CType(Device.Field(survey, "Timer1"), Timer).Enabled)
+            Assert.NotEqual(0, redrawn)
         End Using
     End Sub
 
@@ -141,8 +147,14 @@ Public Class SurveyTests
             Dim grid As DataGrid = Device.Field(survey, "DataGrid1")
             Dim header As Rectangle = grid.GetCellBounds(0, 3)
             Dim click As New MouseEventArgs(MouseButtons.Left, 1, header.X + 5, header.Y - 5, 0)
+            ' The tap puts the grid in focus first; the new order is drawn, with no edit box left over a cell.
+            Device.Run(grid, "OnEnter", EventArgs.Empty)
+            Dim redrawn As Integer = 0
+            AddHandler grid.Invalidated, Sub() redrawn += 1
             Device.Run(grid, "OnMouseDown", click)
             Assert.Equal(New String() {"1", "6", "11"}, Rows(survey, "survey").Select(Function(row) row.Split("|"c)(3)).ToArray())
+            Assert.NotEqual(0, redrawn)
+            Assert.DoesNotContain(grid.Controls.Cast(Of Control)(), Function(box) TypeOf box Is TextBox AndAlso box.Visible)
             Device.Run(grid, "OnMouseDown", click)
             Assert.Equal(New String() {"11", "6", "1"}, Rows(survey, "survey").Select(Function(row) row.Split("|"c)(3)).ToArray())
         End Using

@@ -15,6 +15,10 @@ Namespace DataGridCustomColumns
             MyBase.Paint(g, bounds, source, rowNum, backBrush, foreBrush, alignToRight)
         End Sub
 
+        ' The device's grid only shows its cells; it puts no edit box over the current cell.
+        Protected Overloads Overrides Sub Edit(ByVal source As CurrencyManager, ByVal rowNum As Integer, ByVal bounds As Rectangle, ByVal [readOnly] As Boolean, ByVal displayText As String, ByVal cellIsVisible As Boolean)
+        End Sub
+
     End Class
 
 End Namespace

@@ -67,6 +67,7 @@ Partial Class Form1
         Me.DataGrid1.BackgroundColor = System.Drawing.Color.White
         Me.DataGrid1.AllowSorting = False
         Me.DataGrid1.CaptionVisible = False
+        Me.DataGrid1.RowHeaderWidth = 20
         Me.DataGrid1.Font = New System.Drawing.Font("Tahoma", 9.0!, System.Drawing.FontStyle.Regular)
         Me.DataGrid1.Location = New System.Drawing.Point(0, 0)
         Me.DataGrid1.Name = "DataGrid1"
@@ -102,6 +103,7 @@ Partial Class Form1
         Me.DataGrid2.BackgroundColor = System.Drawing.Color.White
         Me.DataGrid2.AllowSorting = False
         Me.DataGrid2.CaptionVisible = False
+        Me.DataGrid2.RowHeaderWidth = 20
         Me.DataGrid2.Font = New System.Drawing.Font("Tahoma", 9.0!, System.Drawing.FontStyle.Regular)
         Me.DataGrid2.Location = New System.Drawing.Point(14, 0)
         Me.DataGrid2.Name = "DataGrid2"
@@ -127,6 +129,7 @@ Partial Class Form1
         Me.ClientSize = New System.Drawing.Size(478, 247)
         Me.Controls.Add(Me.TabControl1)
         Me.Name = "Form1"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Text = "Handheld Survey"
         Me.TopMost = True
         Me.TabControl1.ResumeLayout(False)

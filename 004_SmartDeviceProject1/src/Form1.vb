@@ -169,6 +169,7 @@ Public Class Form1
                                 If DataGrid1.Item(row - 1, 0) = ssid And DataGrid1.Item(row - 1, 3) = ap.Channel Then
                                     If DataGrid1.Item(row - 1, 2) <> SigStrength Then
                                         DataGrid1.Item(row - 1, 2) = SigStrength & "  " & decibel
+                                        DataGrid1.Invalidate()
                                     End If
                                     GoTo l1
                                 End If
@@ -451,6 +452,7 @@ l1:
                 Else
                     dv.Sort = mappingName
                 End If
+                grid.Refresh()
             End If
         End If
     End Sub
