@@ -233,6 +233,7 @@ Partial Class Form1
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "Form1"
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Text = "PAL - PosiTerm App Loader"
         Me.TopMost = True
         Me.ResumeLayout(False)

@@ -33,6 +33,7 @@ Partial Class Form3
         '
         Me.ClientSize = New System.Drawing.Size(272, 150)
         Me.ControlBox = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.TextBox1)
         Me.Controls.Add(Me.Label1)
