@@ -142,14 +142,19 @@ Public Class PalTests
 
     <Fact>
     Public Sub P3_P4_P5_P6_FindsTheTerminalsThenUpdatesAndLaunches()
-        Dim register As String = "", listed() As String = Nothing
+        Dim register As String = "", listed() As String = Nothing, listBack As Color
         RunMain(AddressOf EnterServer,
                 Sub(loader) register = Window(loader, "IpWindowl") & " " & Adapter("HostIPAddr"),
                 AddressOf Search,
-                Sub(loader) listed = CType(Device.Field(loader, "ListBox1"), ListBox).Items.Cast(Of Object)().Select(Function(item) CStr(item)).ToArray(),
+                Sub(loader)
+                    listed = CType(Device.Field(loader, "ListBox1"), ListBox).Items.Cast(Of Object)().Select(Function(item) CStr(item)).ToArray()
+                    listBack = CType(Device.Field(loader, "ListBox1"), ListBox).BackColor
+                End Sub,
                 Sub(loader) Device.Run(loader, "ButtonEnterClick", Nothing, Nothing))
         Assert.Equal("Register IP 127.0.0.1", register)
         Assert.Equal(New String() {" Handheld     (Term5)  ", "Station 6     (Term6 ) CE"}, listed)
+        ' Every row is readable: the list does not take the form's black.
+        Assert.NotEqual(Color.Black.ToArgb(), listBack.ToArgb())
         Assert.Equal("127.0.0.5", Device.ReadValue(Registry.LocalMachine, "software\norvora\pal", "ipaddress"))
         Assert.Equal("127.0.0.5", Adapter("IPAddress").TrimEnd(Chr(0)))
         For Each copied As String In New String() {"/sc/positerm.exe", "/sc/winterm.ini", "/sc/term.cfg", "/sc/dat/menu.dat", "/sc/bmp/logo.bmp"}
@@ -158,12 +163,20 @@ Public Class PalTests
         Threading.Thread.Sleep(300)
         Assert.Equal(New String() {"started"}, File.ReadAllLines(started))
 
-        ' P6: with the saved address the next start goes straight to the update and launch.
+        ' P6: with the saved address the next start goes straight to the update and launch, with
+        ' the window on screen while the update runs.
         File.Delete("/sc/term.cfg")
-        Using running As New Running(NewLoader())
+        Dim onScreen As Boolean = False
+        Using running As New Running(NewLoader()), watch As New Timer
+            ' Mono's record of whether a window is mapped on the X screen.
+            Dim hwnd As Reflection.MethodInfo = GetType(Form).Assembly.GetType("System.Windows.Forms.Hwnd").GetMethod("ObjectFromHandle")
+            watch.Interval = 10
+            AddHandler watch.Tick, Sub() onScreen = onScreen OrElse (running.Form.IsHandleCreated AndAlso CBool(Device.Field(hwnd.Invoke(Nothing, New Object() {running.Form.Handle}), "mapped")))
+            watch.Start()
             running.Form.Show()
             Assert.True(running.Form.IsDisposed)
         End Using
+        Assert.True(onScreen)
         Assert.True(File.Exists("/sc/term.cfg"))
         Threading.Thread.Sleep(300)
         Assert.Equal(2, File.ReadAllLines(started).Length)

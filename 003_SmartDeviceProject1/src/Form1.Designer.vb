@@ -147,6 +147,7 @@ Partial Class Form1
         'ListBox1
         '
         Me.ListBox1.Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+        Me.ListBox1.BackColor = System.Drawing.SystemColors.Window
         Me.ListBox1.Location = New System.Drawing.Point(0, 384)
         Me.ListBox1.Name = "ListBox1"
         Me.ListBox1.Size = New System.Drawing.Size(136, 30)

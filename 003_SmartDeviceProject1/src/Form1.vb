@@ -184,6 +184,7 @@ Public Class Form1
             HideButtons()
             bgateway.Hide()
             Me.BackColor = System.Drawing.Color.Blue
+            Hide()
             Show()
             Refresh()
             Application.DoEvents()
