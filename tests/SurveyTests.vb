@@ -41,27 +41,44 @@ Public Class SurveyTests
         Assert.Equal("0/1", Device.Rotation())
         Device.WriteValue(Registry.LocalMachine, "software\NORVORA", "launch", 1)
         Dim seen As New List(Of String)
-        Dim ticks As Integer = 0
+        Dim ticks As Integer = 0, closedAt As Integer = 0, stillRunning As Boolean = False, ender As New LoopEnder
         Using closer As New Timer
             closer.Interval = 50
             AddHandler closer.Tick,
                 Sub()
                     Dim forms() As Form = Application.OpenForms.Cast(Of Form)().ToArray()
                     Dim splash As Form = forms.FirstOrDefault(Function(open) open.GetType().Name = "Form2")
-                    If splash IsNot Nothing Then seen.Add(CType(Device.Field(splash, "Label1"), Label).Text)
-                    ' Once the first scan is done the splash is gone: close the survey as the user would
-                    ' (after five seconds in any case).
+                    If splash IsNot Nothing AndAlso splash.Visible Then seen.Add(CType(Device.Field(splash, "Label1"), Label).Text)
+                    ' Once the first scan is done the splash is gone (after five seconds in any case):
+                    ' the user opens Networked Computers and closes the survey during the sweep.
                     ticks += 1
+                    ' A program still running long after the sweep would have ended is stopped here.
+                    If closedAt > 0 AndAlso ticks = closedAt + 300 Then
+                        stillRunning = True
+                        Application.AddMessageFilter(ender)
+                    End If
                     For Each open As Form In forms
                         If open.Text = "Handheld Survey  v0.3" AndAlso open.Visible AndAlso (splash Is Nothing OrElse Not splash.Visible OrElse ticks > 100) Then
-                            seen.Add(Device.Rotation())
-                            open.Close()
+                            Dim tabs As TabControl = Device.Field(open, "TabControl1")
+                            If tabs.SelectedIndex <> 3 Then
+                                open.BeginInvoke(New MethodInvoker(Sub() tabs.SelectedIndex = 3))
+                            ElseIf CType(Device.Field(open, "networked"), DataTable).Rows.Count > 0 Then
+                                seen.Add(Device.Rotation())
+                                open.Close()
+                                closedAt = ticks
+                            End If
                         End If
                     Next
                 End Sub
             closer.Start()
-            Device.Run(program.GetType("SmartDeviceProject1.Form1"), "main")
+            Try
+                Device.Run(program.GetType("SmartDeviceProject1.Form1"), "main")
+            Finally
+                Application.RemoveMessageFilter(ender)
+            End Try
         End Using
+        Assert.NotEqual(0, closedAt)
+        Assert.False(stillRunning)
         Assert.Contains("Initializing . . .", seen)
         Assert.Equal("0/134217733", seen.Last())
         Assert.Equal("0/1", Device.Rotation())
@@ -177,4 +194,16 @@ Public Class SurveyTests
         Dim survey As Object = Activator.CreateInstance(program.GetType("SmartDeviceProject1.Form1"))
         Assert.Equal("02.1.861.291", survey.FlipIt("192.168.1.20"))
     End Sub
+End Class
+
+''' <summary>
+''' Ends a message loop that waits for a quit message that will never come: the next message it
+''' takes throws out of Application.Run.
+''' </summary>
+Friend Class LoopEnder
+    Implements IMessageFilter
+
+    Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+        Throw New TimeoutException("The program runs on with its window closed")
+    End Function
 End Class

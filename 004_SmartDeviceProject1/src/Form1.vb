@@ -46,7 +46,7 @@ Public Class Form1
         Form2.Show()
         Form2.Refresh()
         Try
-            Application.Run(Form1)
+            Form1.ShowDialog()
         Catch ex As Exception
         End Try
     End Sub 'Main
