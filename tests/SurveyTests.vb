@@ -62,7 +62,7 @@ Public Class SurveyTests
                             Dim tabs As TabControl = Device.Field(open, "TabControl1")
                             If tabs.SelectedIndex <> 3 Then
                                 open.BeginInvoke(New MethodInvoker(Sub() tabs.SelectedIndex = 3))
-                            ElseIf CType(Device.Field(open, "networked"), DataTable).Rows.Count > 0 Then
+                            ElseIf Rows(open, "networked").Length > 0 Then
                                 seen.Add(Device.Rotation())
                                 open.Close()
                                 closedAt = ticks
