@@ -21,7 +21,13 @@ Public Class BWUpdateTests
         File.WriteAllText("/windows/wifi.exe", "#!/bin/sh" & vbLf & "echo ""$*"" >> " & helperLog & vbLf)
         Process.Start("chmod", "+x /windows/wifi.exe").WaitForExit()
         Dim main As Reflection.MethodInfo = GetType(BWUpdate.SYSTEM_POWER_STATUS_EX2).Assembly.GetType("BWUpdate.Module1").GetMethod("Main", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
-        updater = New Thread(Sub() main.Invoke(Nothing, Nothing))
+        ' What the loop throws ends it, and the test then finds no new readings.
+        updater = New Thread(Sub()
+                                 Try
+                                     main.Invoke(Nothing, Nothing)
+                                 Catch ex As Reflection.TargetInvocationException
+                                 End Try
+                             End Sub)
         updater.IsBackground = True
     End Sub
 
@@ -97,6 +103,16 @@ Public Class BWUpdateTests
         Dim starts() As String = HelperStarts()
         Assert.NotEmpty(starts)
         Assert.All(starts, Sub(line) Assert.Equal("0 0", line))
+    End Sub
+
+    <Fact>
+    Public Sub AMissingDriverKeyCountsAsMultipleDtimZero()
+        Device.WriteValue(Registry.LocalMachine, "software\norvora\wifi", "PowerOverride", 1)
+        Registry.LocalMachine.DeleteSubKeyTree("Comm\GSPI86861\Parms")
+        Device.SetPower(True, 55)
+        updater.Start()
+        AwaitValue("55", "software\norvora\battery", "chargelevel")
+        Assert.Empty(HelperStarts())
     End Sub
 
     <Fact>

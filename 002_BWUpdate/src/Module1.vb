@@ -34,14 +34,20 @@ Module Module1
                 PowerFlag = 0
             End Try
             If PowerFlag = 1 Then
-                regKey4 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\GSPI86861\Parms")
-                xx = CInt(regKey4.GetValue("multipledtim"))
-                regKey4.Close()
+                ' A missing driver key counts as multipledtim 0.
+                Try
+                    regKey4 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\GSPI86861\Parms")
+                    xx = CInt(regKey4.GetValue("multipledtim"))
+                    regKey4.Close()
+                Catch ex As Exception
+                    xx = 0
+                End Try
 
                 ' The helper is started on every cycle while multipledtim stays nonzero, not just
                 ' once.
                 If Not xx = 0 Then
-                    Process.Start(program, "0 0")
+                    Using Process.Start(program, "0 0")
+                    End Using
                 End If
             End If
 
