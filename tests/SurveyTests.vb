@@ -110,14 +110,14 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub EncryptionLabelsFollowAuthenticationThenPrivacyAndKeepTheLastOtherwise()
+    Public Sub EncryptionLabelsFollowAuthenticationThenPrivacyAndAreEmptyOtherwise()
         Device.SetRadio("adapter GSPI86861",
                         "ap 1 -45 WPA UnknownEncryption A", "ap 2 -45 Open Wpa B", "ap 3 -45 WPA2 Wpa2 C",
                         "ap 4 -45 Shared WpaPsk D", "ap 5 -45 WPAnone Wpa2Psk E", "ap 6 -45 WPAnopreauth Wpa F",
                         "ap 7 -45 Unknown Enabled G", "ap 8 -45 WPApsk Disabled H", "ap 9 -45 WPA2psk Wpa2Psk I")
         Using running As Running = NewSurvey()
             Dim survey As Form = running.Form
-            Assert.Equal(New String() {"A WPA", "B WPA", "C WPA2", "D WPA2", "E WPA", "F WPA", "G WEP", "H Disabled", "I WPA2"},
+            Assert.Equal(New String() {"A WPA", "B ", "C WPA2", "D ", "E WPA", "F ", "G WEP", "H Disabled", "I WPA2"},
                          Rows(survey, "survey").Select(Function(row) row.Split("|"c)(0) & " " & row.Split("|"c)(1)).ToArray())
         End Using
     End Sub
@@ -184,6 +184,9 @@ Public Class SurveyTests
             Using running As Running = NewSurvey()
             Dim survey As Form = running.Form
                 Assert.Empty(Rows(survey, "survey"))
+                ' The Networked Computers tab has no subnet to sweep.
+                CType(Device.Field(survey, "TabControl1"), TabControl).SelectedIndex = 3
+                Assert.Empty(Rows(survey, "networked"))
             End Using
             Assert.Equal(New String() {"Wireless adapter not set up correctly"}, answers.Seen.ToArray())
         End Using

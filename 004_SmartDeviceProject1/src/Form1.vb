@@ -48,6 +48,7 @@ Public Class Form1
         Try
             Form1.ShowDialog()
         Catch ex As Exception
+            Form1.Form1_Closed(Nothing, Nothing)
         End Try
     End Sub 'Main
 
@@ -110,9 +111,8 @@ Public Class Form1
                         For Each ap In wzc.NearbyAccessPoints
                             Application.DoEvents()
                             ssid = ap.Name
-                            ' Cases without a body leave encryption unchanged. The field is not
-                            ' reset for each access point, so such a point shows the value last
-                            ' set.
+                            ' Cases without a body leave encryption empty for this access point.
+                            encryption = ""
                             Select Case ap.AuthenticationMode
                                 Case AuthMode.WPAnopreauth
                                 Case AuthMode.Open
@@ -249,6 +249,8 @@ l1:
                 networked.Clear()
                 stopflag = False
                 networked.Clear()
+                ' With no wireless adapter there is no own subnet to sweep.
+                If ip Is Nothing Then Exit Sub
                 Dim strTmp As String = FlipIt(ip)
                 Dim IndexOf4 As Integer = strTmp.IndexOf(".")
                 If IndexOf4 <> -1 Then
@@ -266,7 +268,7 @@ l1:
                     End If
                     TabPage2.Text = "Checking: " & strTmp & i
                     Application.DoEvents()
-                    If ping(strTmp & i) Then
+                    If Not stopflag AndAlso ping(strTmp & i) Then
                         DataGrid2.Height += 19
                         networked.Rows.Add(New Object() {strTmp & i, IPtoHostName(strTmp & i)})
 
@@ -312,8 +314,12 @@ l1:
     Private Function IPtoHostName(ByVal IP As String) As String
         Dim iphostentry As System.Net.IPHostEntry
         ' Runs once for each answering address and holds up the sweep until it returns.
-        iphostentry = System.Net.Dns.GetHostEntry(IP)
-        Return iphostentry.HostName
+        Try
+            iphostentry = System.Net.Dns.GetHostEntry(IP)
+            Return iphostentry.HostName
+        Catch ex As Exception
+        End Try
+        Return ""
     End Function
     Private Sub SetupTableStyles()
         Dim c As System.Drawing.Color = Drawing.Color.LightBlue
