@@ -67,19 +67,72 @@ Public Class PalTests
             driver.Interval = 30
             AddHandler driver.Tick,
                 Sub()
-                    Dim loader As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Assembly Is program AndAlso f.GetType().Name = "Form1")
+                    Dim loader As Form = RunningLoader()
                     If busy OrElse loader Is Nothing OrElse Not loader.Visible Then Return
                     busy = True
                     If pending.Count > 0 Then pending.Dequeue()(loader) Else If steps.Length > 0 Then loader.Close()
                     busy = False
                 End Sub
             driver.Start()
-            ' Each start is a new process on the device: a fresh default Form1.
+            ' Each start is a new process on the device: fresh default forms.
             SmartDeviceProject1.My.MyProject.Forms.Form1 = Nothing
+            SmartDeviceProject1.My.MyProject.Forms.Form3 = Nothing
             Device.Run(program.GetType("SmartDeviceProject1.Form1"), "Main")
         End Using
         If Device.Crashes.Count > 0 Then Throw New Exception("The program threw", Device.Crashes(0))
     End Sub
+
+    Private Function RunningLoader() As Form
+        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Assembly Is program AndAlso f.GetType().Name = "Form1")
+    End Function
+
+    ''' <summary>
+    ''' RunMain, where a hang is put right from another thread after the given seconds, so that the
+    ''' program goes on and the test fails instead of hanging.
+    ''' </summary>
+    Private Sub RunMainWithin(ByVal seconds As Integer, ByVal rescue As Action, ByVal ParamArray steps() As Action(Of Form))
+        Dim ended As New Threading.ManualResetEvent(False)
+        Dim watchdog As New Threading.Thread(Sub() If Not ended.WaitOne(seconds * 1000) AndAlso rescue IsNot Nothing Then rescue())
+        watchdog.Start()
+        Try
+            RunMain(steps)
+        Finally
+            ended.Set()
+            watchdog.Join()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The register address saved by an earlier start, and the server address as the keypad's Enter
+    ''' saved it.
+    ''' </summary>
+    Private Sub SaveAddresses(ByVal register As String, ByVal server As String)
+        Device.WriteValue(Registry.LocalMachine, "software\norvora\pal", "ipaddress", register)
+        Dim key As Integer = SmartDeviceProject1.Module1.Registry.OpenKey(SmartDeviceProject1.Module1.Registry.RootKey.HKEY_LOCAL_MACHINE, Tcpip)
+        SmartDeviceProject1.Module1.Registry.SetValueString(key, "HostIPAddr", server)
+        SmartDeviceProject1.Module1.Registry.CloseKey(key)
+    End Sub
+
+    ''' <summary>
+    ''' Answers Form3 as the clerk does, once for each entry, keeping its questions; onPassword runs
+    ''' when the password is asked for.
+    ''' </summary>
+    Private Function Logon(ByVal prompts As List(Of String), ByVal onPassword As Action) As Timer
+        Dim entering As New Timer
+        entering.Interval = 100
+        AddHandler entering.Tick,
+            Sub()
+                Dim entry As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "Form3" AndAlso f.Visible)
+                If entry Is Nothing Then Return
+                Dim question As String = CType(Device.Field(entry, "Label1"), Label).Text
+                prompts.Add(question)
+                If question.StartsWith("Enter the Password") Then onPassword()
+                CType(Device.Field(entry, "TextBox1"), TextBox).Text = If(question.StartsWith("Enter the Password"), "secret", "clerk")
+                CType(Device.Field(entry, "Button1"), Button).PerformClick()
+            End Sub
+        entering.Start()
+        Return entering
+    End Function
 
     Private Shared Sub Keys(ByVal loader As Form, ByVal ParamArray keys() As String)
         Device.Run(loader, "ClearIP")
@@ -183,15 +236,50 @@ Public Class PalTests
     End Sub
 
     <Fact>
+    Public Sub P5_AnUnchangedRegisterAddressOnTheKeypadKeepsTheFiles()
+        ' The adapter already has 127.0.0.5 from an earlier update.
+        Directory.CreateDirectory("/sc")
+        File.WriteAllText("/sc/keep.dat", "kept")
+        RunMain(AddressOf EnterServer,
+                Sub(loader)
+                    Keys(loader, "1", "2", "7", "0", ".", "0", ".", "5")
+                    Device.Run(loader, "ButtonEnterClick", Nothing, Nothing)
+                End Sub)
+        Assert.True(File.Exists("/sc/keep.dat"))
+        Threading.Thread.Sleep(300)
+        Assert.Equal(New String() {"started"}, File.ReadAllLines(started))
+    End Sub
+
+    <Fact>
     Public Sub ATerminalMissingFromSpcwinEndsTheProgram()
-        Device.WriteValue(Registry.LocalMachine, "software\norvora\pal", "ipaddress", "127.0.0.7")
-        ' The server address as the keypad's Enter saved it.
-        Dim key As Integer = SmartDeviceProject1.Module1.Registry.OpenKey(SmartDeviceProject1.Module1.Registry.RootKey.HKEY_LOCAL_MACHINE, Tcpip)
-        SmartDeviceProject1.Module1.Registry.SetValueString(key, "HostIPAddr", "127.0.0.1")
-        SmartDeviceProject1.Module1.Registry.CloseKey(key)
+        SaveAddresses("127.0.0.7", "127.0.0.1")
+        EndsWith("IP Address not found in spcwin.ini, Program will exit", Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub AServerWithoutAHostNameEndsTheProgram()
+        ' 127.0.0.9 has no name: its lookup answers with the address itself.
+        SaveAddresses("127.0.0.5", "127.0.0.9")
+        ' A hang, once rescued, goes on to the share under either name.
+        Process.Start("ln", "-s localhost " & Path.Combine(Device.Home, "shares", "127.0.0.9")).WaitForExit()
+        EndsWith("Server Not Found, Check the IP address", Sub() RunningLoader().GetType().GetField("HostIP").SetValue(RunningLoader(), "127.0.0.1"))
+    End Sub
+
+    <Fact>
+    Public Sub AMissingSourceFolderEndsTheUpdate()
+        Directory.Delete(Path.Combine(share, "dat", "dathh"), True)
+        SaveAddresses("127.0.0.5", "127.0.0.1")
+        EndsWith("Source directory \network\host1\dat\dathh not found,  Check directory structure above.", Nothing)
+        Assert.Equal("0/1", Device.Rotation())
+    End Sub
+
+    ''' <summary>
+    ''' Starts the program, which shows this one message and ends without launching the terminal.
+    ''' </summary>
+    Private Sub EndsWith(ByVal message As String, ByVal rescue As Action)
         Using answers As New Prompts()
-            RunMain()
-            Assert.Equal(New String() {"IP Address not found in spcwin.ini, Program will exit"}, answers.Seen.ToArray())
+            RunMainWithin(20, rescue)
+            Assert.Equal(New String() {message}, answers.Seen.ToArray())
         End Using
         Assert.False(File.Exists(started))
     End Sub
@@ -200,25 +288,23 @@ Public Class PalTests
     Public Sub P7_AsksForTheShareCredentialsWhenTheShareShowsNothing()
         File.Delete(Path.Combine(share, "spcwin.ini"))
         Dim prompts As New List(Of String)
-        Using entering As New Timer
-            entering.Interval = 100
-            ' Form3 asks once for each entry; the clerk types it and taps Enter.
-            AddHandler entering.Tick,
-                Sub()
-                    Dim entry As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "Form3" AndAlso f.Visible)
-                    If entry Is Nothing Then Return
-                    Dim question As String = CType(Device.Field(entry, "Label1"), Label).Text
-                    prompts.Add(question)
-                    If question.StartsWith("Enter the Password") Then Write("spcwin.ini", "Device5=127.0.0.5" & vbCrLf)
-                    CType(Device.Field(entry, "TextBox1"), TextBox).Text = If(question.StartsWith("Enter the Password"), "secret", "clerk")
-                    CType(Device.Field(entry, "Button1"), Button).PerformClick()
-                End Sub
-            entering.Start()
+        Using Logon(prompts, Sub() Write("spcwin.ini", "Device5=127.0.0.5" & vbCrLf))
             RunMain(AddressOf EnterServer, AddressOf Search)
         End Using
         Assert.Equal(New String() {"Enter the Username", "Enter the Password (case sensitive)"}, prompts.ToArray())
         Assert.Equal("clerk", Adapter("UserName"))
         Assert.Equal("secret", Adapter("Password"))
+    End Sub
+
+    <Fact>
+    Public Sub AShareThatIsNotThereEndsItsLogonTriesToo()
+        Dim away As String = share & ".away"
+        Directory.Move(share, away)
+        Dim prompts As New List(Of String)
+        Using Logon(prompts, Sub() Directory.Move(away, share))
+            RunMainWithin(20, Sub() If Directory.Exists(away) Then Directory.Move(away, share), AddressOf EnterServer, AddressOf Search)
+        End Using
+        Assert.Equal(New String() {"Enter the Username", "Enter the Password (case sensitive)"}, prompts.ToArray())
     End Sub
 
     <Fact>
@@ -319,14 +405,17 @@ Public Class PalTests
         SmartDeviceProject1.Module1.Registry.SetValueInteger(key, "count", 7)
         SmartDeviceProject1.Module1.Registry.SetValueBinary(key, "bytes", New Byte() {1, 2, 3})
         SmartDeviceProject1.Module1.Registry.SetValueString(key, "text", "abc" & Chr(0))
+        Assert.True(SmartDeviceProject1.Module1.Registry.SetValueString(key, "empty", ""))
         Assert.True(SmartDeviceProject1.Module1.Registry.CloseKey(key))
         Assert.Equal(0, key)
         Assert.Equal(7, Device.ReadValue(Registry.LocalMachine, "software\norvora\test", "count"))
         Assert.Equal(New Byte() {1, 2, 3}, Device.ReadValue(Registry.LocalMachine, "software\norvora\test", "bytes"))
         Assert.Equal("abc", Device.ReadValue(Registry.LocalMachine, "software\norvora\test", "text"))
+        Assert.Equal("", Device.ReadValue(Registry.LocalMachine, "software\norvora\test", "empty"))
         key = SmartDeviceProject1.Module1.Registry.OpenKey(root, "software\norvora\test")
         Assert.Equal(7, SmartDeviceProject1.Module1.Registry.QueryValueInteger(key, "Count"))
         Assert.Equal(0, SmartDeviceProject1.Module1.Registry.QueryValueInteger(key, "missing"))
+        Assert.Equal(New Byte() {1, 2, 3}, SmartDeviceProject1.Module1.Registry.QueryValueBinary(key, "bytes"))
         SmartDeviceProject1.Module1.Registry.CloseKey(key)
         Assert.Equal(0, SmartDeviceProject1.Module1.Registry.OpenKey(root, "software\norvora\none"))
         Assert.Equal(2250, SmartDeviceProject1.Module1.Registry.DisConnect("host9"))

@@ -22,6 +22,7 @@ Public Class ScreensTests
         Next
         data(8661) = 1              ' pole display at terminal 1
         data(206) = 1               ' printer at terminal 2
+        data(3067) = 1              ' the byte before the prep printers' locations
         data(3068) = 2              ' prep printer 4 at terminal 2
         data(3069) = 2              ' prep printer 5 at terminal 2
         Text.Encoding.ASCII.GetBytes("123").CopyTo(data, 2191)
@@ -65,11 +66,18 @@ Public Class ScreensTests
         Assert.Null(reader.GetPrepPrinterName(6))
         Assert.False(reader.GetPoleDisplayLocation(4))
         Assert.Equal(0L, reader.GetPrepPrinterLocation(9))
+        ' The last terminal is no prep printer, and the last prep printer no other device.
+        Assert.Equal(0L, reader.GetPrepPrinterLocation(3))
+        Assert.Null(reader.GetPrepPrinterName(3))
+        Assert.Null(reader.GetPrepPrinterLocationName(3))
+        Assert.Null(reader.GetOtherDeviceName(5))
     End Sub
 
     <Fact>
-    Public Sub AMissingFileGivesErrors()
+    Public Sub APathInAnyCaseIsReadAndAMissingFileGivesErrors()
         Dim reader As Object = Screens(178)
+        reader.SetScreensPath(Path.Combine(folder, "SCREENS.SYS"))
+        Assert.Equal(3L, reader.GetNumberOfTerminalStations())
         File.Delete(Path.Combine(folder, "screens.sys"))
         reader.SetScreensPath(Path.Combine(folder, "screens.sys"))
         Assert.Equal(-1L, reader.GetNumberOfTerminalStations())

@@ -419,18 +419,19 @@ cp0:
 label40:
         HostServer = IPToHostName(HostIP)
 
-        If HostIP = HostServer Then GoTo label40
+        If HostIP = HostServer Then HostServer = ""
 
 
         If HostServer = "" Then
             Rebind()
 label39:
             HostServer = IPToHostName(HostIP)
-            If HostIP = HostServer Then GoTo label39
+            If HostIP = HostServer Then HostServer = ""
             If HostServer = "" Then
                 psflag = True
                 ErrorBox("Server Not Found, Check the IP address")
                 Close()
+                Exit Function
             End If
         End If
 
@@ -574,21 +575,25 @@ cp2:
             End If
             ErrorBox("Bitmap Override Directory " & FromPath & BitMapdir & " Doesn't Exist")
             Close()
+            Exit Function
         End If
         If CheckDir(FromPath, "\bmp\bmphh") Then
             'Do nothing
         Else
             ErrorBox(FromPath + "\bmp\bmphh Bitmap directory not found")
             Close()
+            Exit Function
         End If
 cp4:
         FilesToCopy.Clear()
         Label5.Show()
         FileTotal = 0 : FileUpdate = 0
+        ' A missing source folder closes the form, and the update ends there.
         CountFiles(FromPath + "\terms\termhh", ToPath)
-        CountFiles(FromPath + "\dat\dathh", DatPath)
-        CountFiles(FromPath + BitMapdir, BmpPath)
-        CountFiles(FromPath + "\terms\term" & DeviceNum, ToPath)
+        If Visible Then CountFiles(FromPath + "\dat\dathh", DatPath)
+        If Visible Then CountFiles(FromPath + BitMapdir, BmpPath)
+        If Visible Then CountFiles(FromPath + "\terms\term" & DeviceNum, ToPath)
+        If Not Visible Then Exit Function
 
         FileCount = FilesToCopy.Count
         NumberOfFilesToCopy = FileCount
@@ -1089,7 +1094,7 @@ cp4:
                 Rebind()
 
             End If
-            If IpAddress <> ipinuse And Directory.Exists("\sc") Then
+            If serverip <> ipinuse And Directory.Exists("\sc") Then
                 HideButtons()
                 TextBox2.Text = "Deleting \sc . . ." & vbCrLf
                 TextBox2.Show()
@@ -1330,6 +1335,7 @@ cp4:
             credPass = sr.ReadLine()
             sr.Close()
             If credUser = curuser And credPass = passwrd Then
+                result = Registry.CloseKey(hKey)
                 Exit Sub
             Else
                 result = Registry.SetValueString(hKey, "UserName", credUser)
@@ -1476,6 +1482,7 @@ cp4:
 
                 Loop
             Catch
+                sr.Close()
             End Try
         Else
             Return False
@@ -1592,6 +1599,7 @@ cp4:
         If Not Directory.Exists(SourceDir) Then
             ErrorBox("Source directory " & SourceDir & " not found,  Check directory structure above.")
             Close()
+            Exit Sub
         End If
         'If the target doesn't exist, create it
 
@@ -1677,6 +1685,7 @@ cp4:
             Label5.Text = sourcefolder & vbCrLf & targetfolder & vbCrLf & filename
 cp3:
             Try
+                If File.Exists(targetfile) Then File.SetAttributes(targetfile, FileAttributes.Normal)
                 File.Copy(sourcefile, targetfile, True)
 
             Catch e As System.UnauthorizedAccessException
@@ -1778,7 +1787,7 @@ cp0:
                 message = e.ToString
                 If message.IndexOf(": 53") <> -1 Then
                     increment += 1
-                    GoTo cp0
+                    GoTo cp1
                 ElseIf message.IndexOf("NoNetwork") <> -1 Then
                     GoTo cp1
                 Else
@@ -1974,7 +1983,7 @@ cp4:
     Private Function CompareFiles(ByVal sf As String, ByVal df As String, ByVal fn As String) As Boolean
         Dim infiles1, infiles2 As FileInfo
         infiles1 = New FileInfo(sf)
-        infiles2 = New FileInfo(sf)
+        infiles2 = New FileInfo(df)
         If infiles1.Length <> infiles2.Length Then Return False
         Dim fs1, fs2 As FileStream
         If Not Directory.Exists("\xtempx") Then

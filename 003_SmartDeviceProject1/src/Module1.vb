@@ -168,9 +168,8 @@ Module Module1
 
             RegQueryValueExW(hKey, ValueName, 0, nDataType, lpByte, nDataLen)
 
-            ' The buffer is one byte longer than nDataLen, and that extra byte is returned to the
-            ' caller as well.
-            ReDim lpByte(nDataLen)
+            ' The buffer holds exactly the nDataLen bytes stored.
+            ReDim lpByte(nDataLen - 1)
 
             RegQueryValueExW(hKey, ValueName, 0, nDataType, lpByte, nDataLen)
 
@@ -218,6 +217,7 @@ Module Module1
                 End If
             Catch e As Exception
                 MsgBox("Exception setting value: " & e.Message)
+                Return False
             End Try
             Return True
 
@@ -229,7 +229,7 @@ Module Module1
             Dim ErrCode As Integer = 0
 
             lpByte = System.Text.Encoding.Unicode.GetBytes(Value)
-            lpByte(lpByte.GetUpperBound(0)) = CType(0, Byte)
+            If lpByte.Length > 0 Then lpByte(lpByte.GetUpperBound(0)) = CType(0, Byte)
             Try
                 ErrCode = RegSetValueExW(hKey, ValueName, 0, REG_SZ, lpByte, lpByte.GetLength(0))
                 If (ErrCode <> 0) Then
@@ -238,6 +238,7 @@ Module Module1
                 End If
             Catch e As Exception
                 MsgBox("Exception setting value: " & e.Message)
+                Return False
             End Try
             Return True
 
@@ -253,6 +254,7 @@ Module Module1
                 End If
             Catch e As Exception
                 MsgBox("Exception setting value: " & e.Message)
+                Return False
             End Try
             Return True
         End Function

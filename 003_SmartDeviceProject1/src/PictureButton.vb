@@ -58,6 +58,7 @@ Public Class PictureButton
             e.Graphics.DrawImage(backgroundImg, 0, 0)
         End If
         Dim y As Integer
+        Dim textBrush As New SolidBrush(ForeColor)
         If Text.Length > 0 Then
             ' Each colon starts a new line, 11 pixels below the previous one. Three parts draw at
             ' y 12, 23 and 34. Five or more parts start at y 0.
@@ -76,18 +77,19 @@ Public Class PictureButton
                 For Each word As String In s
                     Dim tsize As SizeF = e.Graphics.MeasureString(word, Font)
                     ' The text is centred horizontally: a width of 60 and text of 40 give x 10.
-                    e.Graphics.DrawString(word, Font, New SolidBrush(ForeColor), (ClientSize.Width - tsize.Width) / 2, y)
+                    e.Graphics.DrawString(word, Font, textBrush, (ClientSize.Width - tsize.Width) / 2, y)
                     y += 11
                 Next
 
             Else
                 Dim tsize As SizeF = e.Graphics.MeasureString(Text, Font)
-                e.Graphics.DrawString(Text, Font, New SolidBrush(ForeColor), _
+                e.Graphics.DrawString(Text, Font, textBrush, _
                         (ClientSize.Width - tsize.Width) / 2, _
                         (ClientSize.Height - tsize.Height) / 2)
 
             End If
             End If
+        textBrush.Dispose()
 
         ' Paint handlers run after the custom drawing, so they draw on top.
         MyBase.OnPaint(e)

@@ -24,9 +24,9 @@ Public Class PrevInstance
             '  - If ERROR_ALREADY_EXISTS, there is another instance running.
 
             If MutexHandle <> 0 Then
-                ' Read the last error straight after CreateMutex, before any other API call can
-                ' overwrite it.
-                If (GetLastError() = ERROR_ALREADY_EXISTS) Then
+                ' The error that the runtime kept from CreateMutex itself, which a later call
+                ' cannot overwrite.
+                If (System.Runtime.InteropServices.Marshal.GetLastWin32Error() = ERROR_ALREADY_EXISTS) Then
                     Return True
                 Else
                     Return False

@@ -114,7 +114,7 @@ ErrorHandler:
         If sScreensData = "" Then ReadScreensSys("")
         ' Other devices come after all terminals and prep printers. Lower numbers return Nothing,
         ' and there is no upper bound check.
-        If lNumberOfOtherDevices = 0 Or ByDeviceNumber < (lNumberOfPrepPrinters + lNumberOfTerminals) Then Exit Function
+        If lNumberOfOtherDevices = 0 Or ByDeviceNumber <= (lNumberOfPrepPrinters + lNumberOfTerminals) Then Exit Function
 
         ' Name entries are 20 characters. Device n starts at vByteOffset(3) + 20*(n-1), for
         ' example n=3 gives 4589+40 = 4629.
@@ -167,7 +167,7 @@ ErrorHandler:
 
         If sScreensData = "" Then ReadScreensSys("")
         ' Out of range returns 0. An error returns -1.
-        If lNumberOfPrepPrinters = 0 Or (ByDeviceNumber < lNumberOfTerminals) Or (ByDeviceNumber > (lNumberOfPrepPrinters + lNumberOfTerminals)) Then Exit Function
+        If lNumberOfPrepPrinters = 0 Or (ByDeviceNumber <= lNumberOfTerminals) Or (ByDeviceNumber > (lNumberOfPrepPrinters + lNumberOfTerminals)) Then Exit Function
 
         ' The byte is the terminal number where the printer is located, read at vByteOffset(5) +
         ' (n - T).
@@ -182,7 +182,7 @@ ErrorHandler:
 
         If sScreensData = "" Then ReadScreensSys("")
         If (lNumberOfPrepPrinters = 0) _
-            Or (ByDeviceNumber < lNumberOfTerminals) _
+            Or (ByDeviceNumber <= lNumberOfTerminals) _
             Or (ByDeviceNumber > (lNumberOfPrepPrinters + lNumberOfTerminals)) _
             Then Exit Function
 
@@ -202,7 +202,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         If sScreensData = "" Then ReadScreensSys("")
-        If lNumberOfPrepPrinters = 0 Or ByDeviceNumber < lNumberOfTerminals _
+        If lNumberOfPrepPrinters = 0 Or ByDeviceNumber <= lNumberOfTerminals _
             Or ByDeviceNumber > (lNumberOfPrepPrinters + lNumberOfTerminals) Then Exit Function
 
         Dim sTemp As String = TrimChars(Mid(sScreensData, vByteOffset(3) - 20 + (20 * CInt(ByDeviceNumber)), 20))
@@ -362,7 +362,7 @@ ErrorHandler:
 
         ' If SetScreensPath was never called, IndexOf fails on Nothing and the function returns
         ' -1.
-        If sFilename = "" Then sFilename = sPosdrvrPath
+        If sFilename = "" Then sFilename = LCase(sPosdrvrPath)
 
         ' The path must contain "screens.sys", and the text before it is the directory. For
         ' example "\flash\screens.sys" gives index 7 and "\flash\".

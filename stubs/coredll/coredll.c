@@ -524,6 +524,7 @@ intptr_t CreateMutexW(intptr_t attributes, int32_t owner, const char *name)
     int fd = open(path, O_RDWR | O_CREAT, 0644);
     if (fd < 0) { last_error = ERROR_FILE_NOT_FOUND; return 0; }
     last_error = flock(fd, LOCK_EX | LOCK_NB) == 0 ? 0 : ERROR_ALREADY_EXISTS;
+    errno = last_error; /* what the runtime keeps for Marshal.GetLastWin32Error */
     return fd + 1;
 }
 
