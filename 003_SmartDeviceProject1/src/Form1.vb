@@ -416,7 +416,6 @@ cp0:
         Application.DoEvents()
 
         TextBox2.Text = TextBox2.Text + "Resolving Host " & HostIP & vbCrLf
-label40:
         HostServer = IPToHostName(HostIP)
 
         If HostIP = HostServer Then HostServer = ""
@@ -424,7 +423,6 @@ label40:
 
         If HostServer = "" Then
             Rebind()
-label39:
             HostServer = IPToHostName(HostIP)
             If HostIP = HostServer Then HostServer = ""
             If HostServer = "" Then

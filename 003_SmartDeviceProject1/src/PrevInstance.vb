@@ -7,8 +7,6 @@ Public Class PrevInstance
     ByVal InitialOwner As Boolean, _
     ByVal MutexName As String) As Int32
 
-    Private Declare Function GetLastError Lib "coredll.dll" () As Int32
-
     Private Const ERROR_ALREADY_EXISTS As Int32 = 183
 
     Public Shared Function IsInstanceRunning() As Boolean

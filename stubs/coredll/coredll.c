@@ -28,8 +28,6 @@
 #define ERROR_ALREADY_EXISTS 183
 #define ERROR_NOT_CONNECTED 2250
 
-static __thread int32_t last_error;
-
 /* ---------------------------------------------------------------- power */
 
 static int read_text(const char *path, char *buf, size_t len)
@@ -522,15 +520,10 @@ intptr_t CreateMutexW(intptr_t attributes, int32_t owner, const char *name)
     const char *tmp = getenv("TMPDIR");
     snprintf(path, sizeof path, "%s/coredll-mutex-%s", tmp && *tmp ? tmp : "/tmp", name ? name : "");
     int fd = open(path, O_RDWR | O_CREAT, 0644);
-    if (fd < 0) { last_error = ERROR_FILE_NOT_FOUND; return 0; }
-    last_error = flock(fd, LOCK_EX | LOCK_NB) == 0 ? 0 : ERROR_ALREADY_EXISTS;
-    errno = last_error; /* what the runtime keeps for Marshal.GetLastWin32Error */
+    /* errno is what the runtime keeps for Marshal.GetLastWin32Error. */
+    if (fd < 0) { errno = ERROR_FILE_NOT_FOUND; return 0; }
+    errno = flock(fd, LOCK_EX | LOCK_NB) == 0 ? 0 : ERROR_ALREADY_EXISTS;
     return fd + 1;
-}
-
-int32_t GetLastError(void)
-{
-    return last_error;
 }
 
 int32_t KernelIoControl(int32_t code, void *in, int32_t in_size, void *out, int32_t out_size, int32_t *returned)
