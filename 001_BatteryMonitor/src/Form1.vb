@@ -117,16 +117,16 @@ Public Class Form1
         ' before Capture is cleared.
         Me.Capture = True
 
-        Dim hFrom As IntPtr
-        hFrom = GetCapture()
+        Dim hForm As IntPtr
+        hForm = GetCapture()
         Me.Capture = False
 
         Dim lng As Int32
-        lng = GetWindowLong(hFrom, EXSTYLE)
+        lng = GetWindowLong(hForm, EXSTYLE)
 
         ' OR keeps the window's other extended style bits.
         lng = lng Or WS_EX_NOANIMATION
-        SetWindowLong(hFrom, EXSTYLE, lng)
+        SetWindowLong(hForm, EXSTYLE, lng)
 
     End Sub
 
@@ -143,7 +143,7 @@ Public Class Form1
 
         ' The call returns 1 on success. On failure the tick changes nothing and only re-arms the
         ' timer.
-        If Convert.ToInt32(GetSystemPowerStatusEx(status, False)) = 1 Then
+        If GetSystemPowerStatusEx(status, False) = 1 Then
 
             ' DemoMode 2 skips the power status and redraws the last Remain. In mode 1 the picture
             ' still follows the real charge while the text shows the counter.

@@ -3,13 +3,13 @@
 ''' readings to the registry.
 ''' </summary>
 Module Module1
-    Private regKey1 As Microsoft.Win32.RegistryKey
-    Private regKey4 As Microsoft.Win32.RegistryKey
+    Private readingsKey As Microsoft.Win32.RegistryKey
+    Private settingsKey As Microsoft.Win32.RegistryKey
 
     Private Declare Function GetSystemPowerStatusEx Lib "coredll" Alias "GetSystemPowerStatusEx" (ByVal lpSystemPowerStatus As SYSTEM_POWER_STATUS_EX, ByVal fUpdate As Boolean) As UInt32
     Private Declare Function GetSystemPowerStatusEx2 Lib "coredll" Alias "GetSystemPowerStatusEx2" (ByVal lpSystemPowerStatus As SYSTEM_POWER_STATUS_EX2, ByVal dwLen As UInt32, ByVal fUpdate As Boolean) As UInt32
     Private PowerFlag As Integer = 0
-    Private xx As Integer
+    Private multipleDtim As Integer
     Private program As String = "\windows\wifi.exe"
 
     Sub Main()
@@ -25,27 +25,27 @@ Module Module1
             ' The sleep comes first, so the first readings appear 1.5 seconds after start.
             System.Threading.Thread.Sleep(1500)
             Try
-                regKey4 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("software\norvora\wifi\")
+                settingsKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("software\norvora\wifi\")
                 ' A missing key ends in the catch, and a missing value gives 0; either way the
                 ' override counts as off.
-                PowerFlag = CInt(regKey4.GetValue("PowerOverride"))
-                regKey4.Close()
+                PowerFlag = CInt(settingsKey.GetValue("PowerOverride"))
+                settingsKey.Close()
             Catch ex As Exception
                 PowerFlag = 0
             End Try
             If PowerFlag = 1 Then
                 ' A missing driver key counts as multipledtim 0.
                 Try
-                    regKey4 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\GSPI86861\Parms")
-                    xx = CInt(regKey4.GetValue("multipledtim"))
-                    regKey4.Close()
+                    settingsKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Comm\GSPI86861\Parms")
+                    multipleDtim = CInt(settingsKey.GetValue("multipledtim"))
+                    settingsKey.Close()
                 Catch ex As Exception
-                    xx = 0
+                    multipleDtim = 0
                 End Try
 
                 ' The helper is started on every cycle while multipledtim stays nonzero, not just
                 ' once.
-                If Not xx = 0 Then
+                If Not multipleDtim = 0 Then
                     Using Process.Start(program, "0 0")
                     End Using
                 End If
@@ -56,15 +56,14 @@ Module Module1
             ' so a Wi-Fi error keeps them.
             Try
                 Dim sps As New SYSTEM_POWER_STATUS_EX
-                Dim sps2 As New SYSTEM_POWER_STATUS_EX
 
                 ' The registry is written only when the call returns 1; otherwise the previous
                 ' values stay.
-                If Convert.ToInt32(GetSystemPowerStatusEx(sps, False)) = 1 Then
-                    regKey1 = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("software\norvora\battery")
-                    regKey1.SetValue("oncharge", sps.ACLineStatus)
-                    regKey1.SetValue("chargelevel", sps.BatteryLifePercent)
-                    regKey1.Close()
+                If GetSystemPowerStatusEx(sps, False) = 1 Then
+                    readingsKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("software\norvora\battery")
+                    readingsKey.SetValue("oncharge", sps.ACLineStatus)
+                    readingsKey.SetValue("chargelevel", sps.BatteryLifePercent)
+                    readingsKey.Close()
                 End If
 
                 Dim networks() As OpenNETCF.Net.NetworkInformation.NetworkInterface = OpenNETCF.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
@@ -103,9 +102,9 @@ Module Module1
 
                                 ' With no association or no match, nothing is written and the old
                                 ' level remains.
-                                regKey1 = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("software\norvora\wifi")
-                                regKey1.SetValue("wifisignallevel", wifisignallevel)
-                                regKey1.Close()
+                                readingsKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("software\norvora\wifi")
+                                readingsKey.SetValue("wifisignallevel", wifisignallevel)
+                                readingsKey.Close()
                             End If
                         Next
                     End If
