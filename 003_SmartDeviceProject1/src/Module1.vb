@@ -92,11 +92,9 @@ Module Module1
         ''' </summary>
         Public Shared Function OpenKey(ByVal RootKey As RootKey, ByVal SubKey As String) As Integer
             Dim Result As Integer = 0
-            Dim lpSubKey(SubKey.Length - 1) As Char
 
             Dim ErrCode As Integer = 0
             Try
-                lpSubKey = SubKey.ToCharArray()
                 ' ulOptions and samDesired are both passed as 0.
                 ErrCode = RegOpenKeyExW(RootKey, SubKey, 0, 0, Result)
             Catch e As Exception
@@ -111,12 +109,10 @@ Module Module1
                             ByRef Disposition As KeyDisposition) As Integer
             Dim Result As Integer = 0
             Dim lpdwDisposition As Integer = 0
-            Dim lpSubKey(SubKey.Length - 1) As Char
             Dim lpSecurityAttributes As Integer = 0
 
             Dim ErrCode As Integer = 0
             Try
-                lpSubKey = SubKey.ToCharArray()
                 ErrCode = RegCreateKeyExW(RootKey, SubKey, 0, KeyClass, 0, 0, lpSecurityAttributes, Result, lpdwDisposition)
             Catch e As Exception
                 MsgBox("Exception creating key: " & e.Message)
@@ -151,9 +147,9 @@ Module Module1
 
             RegQueryValueExW(hKey, ValueName, 0, nDataType, lpByte, nDataLen)
 
-            ' Type 4 is REG_DWORD. Any other type, or a missing value, gives 0, so a stored 0
-            ' cannot be told apart from no value.
-            If (nDataType = 4) Then
+            ' Any other type, or a missing value, gives 0, so a stored 0 cannot be told apart from
+            ' no value.
+            If (nDataType = REG_DWORD) Then
                 Return System.BitConverter.ToInt32(lpByte, 0)
             End If
             Return 0
@@ -173,8 +169,8 @@ Module Module1
 
             RegQueryValueExW(hKey, ValueName, 0, nDataType, lpByte, nDataLen)
 
-            ' Type 3 is REG_BINARY. Any other type gives Nothing.
-            If (nDataType = 3) Then
+            ' Any other type gives Nothing.
+            If (nDataType = REG_BINARY) Then
                 Return lpByte
             End If
             Return Nothing
@@ -195,8 +191,7 @@ Module Module1
 
             ' REG_SZ and REG_EXPAND_SZ are both read as UTF-16. nDataLen counts the terminating
             ' nul, so the returned string can end with a nul character.
-            If (nDataType = 1) Or (nDataType = 2) Then
-                System.Text.Encoding.Unicode.GetString(lpByte, 0, nDataLen)
+            If (nDataType = REG_SZ) Or (nDataType = REG_EXPAND_SZ) Then
                 Return System.Text.Encoding.Unicode.GetString(lpByte, 0, nDataLen)
             End If
             Return ""
@@ -229,7 +224,7 @@ Module Module1
             Dim ErrCode As Integer = 0
 
             lpByte = System.Text.Encoding.Unicode.GetBytes(Value)
-            If lpByte.Length > 0 Then lpByte(lpByte.GetUpperBound(0)) = CType(0, Byte)
+            If lpByte.Length > 0 Then lpByte(lpByte.GetUpperBound(0)) = 0
             Try
                 ErrCode = RegSetValueExW(hKey, ValueName, 0, REG_SZ, lpByte, lpByte.GetLength(0))
                 If (ErrCode <> 0) Then
