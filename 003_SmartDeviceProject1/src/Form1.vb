@@ -399,7 +399,6 @@ cp0:
         Dim HostServerIP As System.Net.IPAddress = System.Net.IPAddress.Parse(HostIP)
         Dim cepath As String
         Dim k As Integer
-        Dim watchdogtimer As Boolean = False
         Dim FromPath, ToPath, line, lineLCase As String
         Dim DeviceNum As Short
         Dim ipaddresspos As Integer
@@ -676,12 +675,9 @@ cp4:
 
     Public Sub UpdateProgress(ByVal FilesToCopy As Integer, ByVal filecount As Integer)
         ProgressBar2.Value = 100 - ((filecount / FilesToCopy) * 100)
-        Exit Sub
     End Sub
 
     Public Sub ArrangeButtons()
-        Dim buttondifft As Integer = 0
-        Dim buttondiffl As Integer = 0
         Dim buttonw As Integer = 45
         Dim buttonh As Integer = 45
 
@@ -1005,7 +1001,6 @@ cp4:
         Dim ipaddressreg As String
         Dim serverip As String
         Dim ipinuse As String
-        Dim xxx As String = ""
         If ListBox1.Visible = True Then
             If IpWindowl.Text = "Invalid" Then Exit Sub
         End If

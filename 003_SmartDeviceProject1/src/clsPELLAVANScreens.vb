@@ -50,7 +50,7 @@ ErrorHandler:
         If sScreensData = "" Then ReadScreensSys("")
 
         ' Three characters of text, for example "123" gives 123. Non-numeric text returns -1.
-        GetManagersPassword = CLng(TrimChars(CStr(Mid(sScreensData, vByteOffset(8), 3))))
+        GetManagersPassword = CLng(TrimChars(Mid(sScreensData, vByteOffset(8), 3)))
 
 ErrorHandler:
         If Err.Number <> 0 Then GetManagersPassword = ReturnError
@@ -63,7 +63,7 @@ ErrorHandler:
 
         ' A 32-character field, cut at the first null, with trailing backslashes removed. For
         ' example "\Storage\Mirror\" gives "\Storage\Mirror".
-        Dim sTemp As String = TrimChars(CStr(Mid(sScreensData, vByteOffset(9), 32)))
+        Dim sTemp As String = TrimChars(Mid(sScreensData, vByteOffset(9), 32))
 
         Dim sSplit() As String = Split(sTemp, vbNullChar)
 
@@ -247,7 +247,7 @@ ErrorHandler:
     Public Function GetScreensPath() As String
         On Error GoTo ErrorHandler
 
-        GetScreensPath = CStr(sPosdrvrPath)
+        GetScreensPath = sPosdrvrPath
 
 ErrorHandler:
         If Err.Number <> 0 Then GetScreensPath = ""
@@ -290,7 +290,7 @@ ErrorHandler:
         sSecondChar = TrimChars(CType(Asc(Mid(sScreensData, vByteOffset(10) + 1, 1)), String))
 
         ' Two bytes, low byte first. For example 57 and 48 give 48*256+57 = 12345.
-        Dim sStoreNumber As String = CStr(CDbl("256") * CDbl(sSecondChar) + CDbl(sFirstChar))
+        Dim sStoreNumber As String = CStr(256 * CDbl(sSecondChar) + CDbl(sFirstChar))
 
         Return TrimChars(sStoreNumber)
 
@@ -358,7 +358,6 @@ ErrorHandler:
         Dim dirInfo As System.IO.DirectoryInfo
         Dim fileInfo As System.IO.FileInfo
         Dim files() As System.IO.FileInfo
-        Dim lErrorNumber As Integer = 99
 
         ' If SetScreensPath was never called, IndexOf fails on Nothing and the function returns
         ' -1.
@@ -385,13 +384,11 @@ ErrorHandler:
         Else
 
             Dim fsFromStream As New System.IO.FileStream(sFilename, IO.FileMode.Open, IO.FileAccess.Read)
-            Dim lFileLength As Long = fsFromStream.Length
             Dim byData(CInt(fsFromStream.Length)) As Byte
 
             fsFromStream.Read(byData, 0, CInt(fsFromStream.Length))
             fsFromStream.Close()
             sScreensData = byteArrayToString(byData)
-            lFileLength = sScreensData.Length
 
             If sScreensData <> "" Then
                 ' Must run first, because the count getters index the vByteOffset table it sets.
