@@ -4,7 +4,7 @@ Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
-''' Jobs W1-W3 of 002 BWUpdate: Module1.Main runs on a thread for a few cycles while the test
+''' 002 BWUpdate: Module1.Main runs on a thread for a few cycles while the test
 ''' reads the device registry.
 ''' </summary>
 Public Class BWUpdateTests
@@ -62,7 +62,7 @@ Public Class BWUpdateTests
     End Function
 
     <Fact>
-    Public Sub W1_WritesTheBatteryReadings()
+    Public Sub WritesTheBatteryReadings()
         Device.SetPower(True, 55)
         updater.Start()
         AwaitValue("1", "software\norvora\battery", "oncharge")
@@ -82,7 +82,7 @@ Public Class BWUpdateTests
     End Sub
 
     <Fact>
-    Public Sub W2_WritesTheAssociatedAccessPointsLevelByStrengthClass()
+    Public Sub WritesTheAssociatedAccessPointsLevelByStrengthClass()
         updater.Start()
         For Each reading As String() In New String()() {
                 New String() {"-45", "100"}, New String() {"-55", "80"}, New String() {"-65", "60"},
@@ -97,7 +97,7 @@ Public Class BWUpdateTests
     End Sub
 
     <Fact>
-    Public Sub W3_StartsTheWifiHelperWhileThePowerOverrideIsOn()
+    Public Sub StartsTheWifiHelperWhileThePowerOverrideIsOn()
         Device.WriteValue(Registry.LocalMachine, "software\norvora\wifi", "PowerOverride", 1)
         updater.Start()
         Dim starts() As String = HelperStarts()

@@ -3,8 +3,8 @@ Imports Xunit
 Imports Battery_Monitor
 
 ''' <summary>
-''' Jobs B1-B3 of 001 Battery Monitor. B2 and B3 begin behind the J2 check, with Form1 created
-''' directly.
+''' 001 Battery Monitor. The charging screen and the exit begin behind the J2 check, with Form1
+''' created directly.
 ''' </summary>
 Public Class BatteryMonitorTests
     Public Sub New()
@@ -34,7 +34,7 @@ Public Class BatteryMonitorTests
     End Function
 
     <Fact>
-    Public Sub B1_MainEndsOnADeviceThatIsNotJ2()
+    Public Sub MainEndsOnADeviceThatIsNotJ2()
         Using answers As New Prompts()
             Form1.main()
             Assert.Equal(New String() {"This is not a J2 Product !!!"}, answers.Seen.ToArray())
@@ -43,7 +43,7 @@ Public Class BatteryMonitorTests
     End Sub
 
     <Fact>
-    Public Sub B2_ShowsTheChargeOnACAndHidesOnBattery()
+    Public Sub ShowsTheChargeOnACAndHidesOnBattery()
         Device.SetPower(True, 87)
         Using answers As New Prompts(), running As New Running(New Form1)
             Dim monitor As Form1 = running.Form
@@ -78,7 +78,7 @@ Public Class BatteryMonitorTests
     End Sub
 
     <Fact>
-    Public Sub B3_TapOnThePercentAsksToExit()
+    Public Sub TapOnThePercentAsksToExit()
         Using answers As New Prompts(DialogResult.No, DialogResult.Yes), running As New Running(New Form1)
             Dim monitor As Form1 = running.Form
             monitor.Show()

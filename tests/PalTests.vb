@@ -3,7 +3,7 @@ Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
-''' Jobs P1-P8 and P10 of 003 PAL, the PosiTerm App Loader, against a share made in the shares
+''' 003 PAL, the PosiTerm App Loader, against a share made in the shares
 ''' folder: \\localhost\sc stands for the server at 127.0.0.1.
 ''' </summary>
 Public Class PalTests
@@ -155,7 +155,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P1_StartsOnTheWirelessAdapterAndPutsTheDeviceBackOnClose()
+    Public Sub StartsOnTheWirelessAdapterAndPutsTheDeviceBackOnClose()
         Dim during As String = ""
         OpenNETCF.Net.Network.MapDrive(IntPtr.Zero, "\\localhost\sc", "host2", "", "")
         RunMain(Sub(loader) during = Device.Rotation() & " " & CStr(Device.ReadValue(Registry.LocalMachine, "software\norvora\wifi", "PowerOverride")) & " " & loader.Text)
@@ -172,7 +172,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P2_KeypadEditsTheServerAndGatewayAddresses()
+    Public Sub KeypadEditsTheServerAndGatewayAddresses()
         Using answers As New Prompts(), running As New Running(NewLoader())
             Dim loader As Form = running.Form
             Keys(loader, ".", "1", "9", "2", "1", "6", "8", "1", ".", "2", "0", "ce", "5")
@@ -194,7 +194,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P3_P4_P5_P6_FindsTheTerminalsThenUpdatesAndLaunches()
+    Public Sub FindsTheTerminalsThenUpdatesAndLaunches()
         Dim register As String = "", listed() As String = Nothing, listBack As Color
         RunMain(AddressOf EnterServer,
                 Sub(loader) register = Window(loader, "IpWindowl") & " " & Adapter("HostIPAddr"),
@@ -216,7 +216,7 @@ Public Class PalTests
         Threading.Thread.Sleep(300)
         Assert.Equal(New String() {"started"}, File.ReadAllLines(started))
 
-        ' P6: with the saved address the next start goes straight to the update and launch, with
+        ' With the saved address the next start goes straight to the update and launch, with
         ' the window on screen while the update runs.
         File.Delete("/sc/term.cfg")
         Dim onScreen As Boolean = False
@@ -236,7 +236,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P5_AnUnchangedRegisterAddressOnTheKeypadKeepsTheFiles()
+    Public Sub AnUnchangedRegisterAddressOnTheKeypadKeepsTheFiles()
         ' The adapter already has 127.0.0.5 from an earlier update.
         Directory.CreateDirectory("/sc")
         File.WriteAllText("/sc/keep.dat", "kept")
@@ -285,7 +285,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P7_AsksForTheShareCredentialsWhenTheShareShowsNothing()
+    Public Sub AsksForTheShareCredentialsWhenTheShareShowsNothing()
         File.Delete(Path.Combine(share, "spcwin.ini"))
         Dim prompts As New List(Of String)
         Using Logon(prompts, Sub() Write("spcwin.ini", "Device5=127.0.0.5" & vbCrLf))
@@ -308,7 +308,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P8_RestartClearsTheSavedAddressAndStartsTheRestarter()
+    Public Sub RestartClearsTheSavedAddressAndStartsTheRestarter()
         Device.WriteValue(Registry.LocalMachine, "software\norvora\pal", "ipaddress", "127.0.0.5")
         Directory.CreateDirectory("/windows")
         File.WriteAllText("/windows/pal hh.exe", "#!/bin/sh" & vbLf & "echo ""$*"" > " & started & vbLf)
@@ -395,7 +395,7 @@ Public Class PalTests
     End Sub
 
     <Fact>
-    Public Sub P10_RegistryWrappersShareTheDeviceRegistry()
+    Public Sub RegistryWrappersShareTheDeviceRegistry()
         Dim root As SmartDeviceProject1.Module1.Registry.RootKey = SmartDeviceProject1.Module1.Registry.RootNameToValue("HKEY_LOCAL_MACHINE")
         Device.WriteValue(Registry.LocalMachine, "software\norvora\test", "Name", "till")
         Dim disposition As SmartDeviceProject1.Module1.Registry.KeyDisposition

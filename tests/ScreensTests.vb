@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' Job P9: clsPELLAVANScreens reads a screens.sys.
+''' clsPELLAVANScreens reads a screens.sys.
 ''' </summary>
 Public Class ScreensTests
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
@@ -37,7 +37,7 @@ Public Class ScreensTests
     End Function
 
     <Fact>
-    Public Sub P9_ReadsAScreensSys()
+    Public Sub ReadsAScreensSys()
         Dim reader As Object = Screens(178)
         Assert.Equal("5.11", reader.GetScreensVersion())
         Assert.Equal(New Long() {3, 2, 1}, New Long() {reader.GetNumberOfTerminalStations(), reader.GetNumberOfPrepPrinters(), reader.GetNumberOfOtherDevices()})

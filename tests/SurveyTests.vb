@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 Imports Xunit
 
 ''' <summary>
-''' Jobs S1-S6 of 004 Handheld Survey.
+''' 004 Handheld Survey.
 ''' </summary>
 Public Class SurveyTests
     Private ReadOnly program As Reflection.Assembly = GetType(SmartDeviceProject1.DataGridCustomColumns.DataGridCustomTextBoxColumn).Assembly
@@ -32,7 +32,7 @@ Public Class SurveyTests
 
 
     <Fact>
-    Public Sub S1_StartsOnlyWhenTheNetworkIsConfigured()
+    Public Sub StartsOnlyWhenTheNetworkIsConfigured()
         Device.WriteValue(Registry.LocalMachine, "software\NORVORA", "launch", 0)
         Using answers As New Prompts()
             Device.Run(program.GetType("SmartDeviceProject1.Form1"), "main")
@@ -85,7 +85,7 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub S2_ListsTheNearbyAccessPointsAndUpdatesTheirSignal()
+    Public Sub ListsTheNearbyAccessPointsAndUpdatesTheirSignal()
         Using running As Running = NewSurvey()
             Dim survey As Form = running.Form
             Assert.Equal(New String() {
@@ -123,7 +123,7 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub S3_RefreshClearsTheListAndScansAgain()
+    Public Sub RefreshClearsTheListAndScansAgain()
         Using running As Running = NewSurvey()
             Dim survey As Form = running.Form
             Device.SetRadio("adapter GSPI86861", "ap 3 -55 WPA2psk Wpa2Psk Store")
@@ -134,7 +134,7 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub S4_ListsTheComputersOnTheOwnSubnetUntilTheFirstTabIsChosen()
+    Public Sub ListsTheComputersOnTheOwnSubnetUntilTheFirstTabIsChosen()
         Dim found() As String = Nothing
         Using running As Running = NewSurvey(), stopper As New Timer
             Dim survey As Form = running.Form
@@ -158,7 +158,7 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub S5_AHeaderClickSortsAndASecondReverses()
+    Public Sub AHeaderClickSortsAndASecondReverses()
         Using running As Running = NewSurvey()
             Dim survey As Form = running.Form
             Dim grid As DataGrid = Device.Field(survey, "DataGrid1")
@@ -178,7 +178,7 @@ Public Class SurveyTests
     End Sub
 
     <Fact>
-    Public Sub S6_NoWirelessAdapterIsReported()
+    Public Sub NoWirelessAdapterIsReported()
         IO.File.Delete(IO.Path.Combine(Device.Home, "radio"))
         Using answers As New Prompts()
             Using running As Running = NewSurvey()
